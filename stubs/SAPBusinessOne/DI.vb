@@ -74,21 +74,17 @@ Public Class Company
 End Class
 
 Public Class Field
-    Public Property Value As Object
+    Public Value As Object
 End Class
 
 Public Class Recordset
+    Public EoF As Boolean = True
     Private _rows As DataRowCollection
 
     Public Sub DoQuery(sql As String)
         _rows = Query(sql).Rows
+        EoF = _rows.Count = 0
     End Sub
-
-    Public ReadOnly Property EoF As Boolean
-        Get
-            Return _rows.Count = 0
-        End Get
-    End Property
 
     Public Function Fields(index As Integer) As Field
         Return New Field With {.Value = _rows(0)(index)}
@@ -97,10 +93,8 @@ End Class
 
 Public Class Attachments2_Lines
     Private ReadOnly _owner As Attachments2
-    Public Property SourcePath As String
-    Public Property FileName As String
-    Public Property FileExtension As String
-    Public Property Override As BoYesNoEnum
+    Public SourcePath, FileName, FileExtension As String
+    Public Override As BoYesNoEnum
 
     Friend Sub New(owner As Attachments2)
         _owner = owner
@@ -161,7 +155,7 @@ End Class
 Public Class Documents
     Private ReadOnly _table As String
     Private _docEntry As Integer
-    Public Property AttachmentEntry As Integer
+    Public AttachmentEntry As Integer
 
     Friend Sub New(type As BoObjectTypes)
         _table = New Dictionary(Of BoObjectTypes, String) From {

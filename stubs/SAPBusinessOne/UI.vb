@@ -45,12 +45,10 @@ Public Class SboGuiApi
 End Class
 
 Public Class ItemEvent
-    Public Property FormUID As String
-    Public Property FormType As Integer
-    Public Property ItemUID As String
-    Public Property EventType As BoEventTypes
-    Public Property BeforeAction As Boolean
-    Public Property ActionSuccess As Boolean
+    Public FormUID, ItemUID As String
+    Public FormType As Integer
+    Public EventType As BoEventTypes
+    Public BeforeAction, ActionSuccess As Boolean
 End Class
 
 Public Class StatusBar
@@ -68,9 +66,9 @@ End Class
 Public Class Application
     Public Event ItemEvent(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
     Public Event AppEvent(EventType As BoAppEventTypes)
-    Public ReadOnly Property Forms As New Forms
-    Public ReadOnly Property StatusBar As New StatusBar
-    Public ReadOnly Property Company As New Company
+    Public ReadOnly Forms As New Forms
+    Public ReadOnly StatusBar As New StatusBar
+    Public ReadOnly Company As New Company
     Private ReadOnly _input As New BlockingCollection(Of String)
     Private WithEvents _timer As New System.Windows.Forms.Timer With {.Interval = 50, .Enabled = True}
     Private _formCount As Integer
@@ -151,17 +149,12 @@ Public Class Application
 End Class
 
 Public Class Forms
-    Friend ReadOnly All As New Dictionary(Of String, Form)
-
-    Public Function Item(uid As String) As Form
-        If Not All.ContainsKey(uid) Then Throw New ArgumentException("No form " & uid)
-        Return All(uid)
-    End Function
+    Inherits Dictionary(Of String, Form)
 End Class
 
 Public Class DBDataSource
     Private ReadOnly _row As DataRow
-    Public ReadOnly Property TableName As String
+    Public ReadOnly TableName As String
 
     Friend Sub New(table As String, docEntry As String)
         TableName = table
@@ -175,15 +168,15 @@ Public Class DBDataSource
 End Class
 
 Public Class DataSources
-    Public ReadOnly Property DBDataSources As New List(Of DBDataSource)
+    Public ReadOnly DBDataSources As New List(Of DBDataSource)
 End Class
 
 Public Class Form
     Private ReadOnly _forms As Forms
-    Public ReadOnly Property UniqueID As String
+    Public ReadOnly UniqueID As String
     Friend ReadOnly Type As Integer
-    Public ReadOnly Property Items As New Items
-    Public ReadOnly Property DataSources As New DataSources
+    Public ReadOnly Items As New Items
+    Public ReadOnly DataSources As New DataSources
 
     ''' <summary>Holds the system items that SystemItems.txt lists for the form type.</summary>
     Friend Sub New(forms As Forms, uid As String, type As Integer, table As String, docEntry As String)
@@ -199,11 +192,11 @@ Public Class Form
                 End With
             End If
         Next
-        forms.All.Add(uid, Me)
+        forms.Add(uid, Me)
     End Sub
 
     Public Sub Close()
-        _forms.All.Remove(UniqueID)
+        _forms.Remove(UniqueID)
         Console.WriteLine($"form {UniqueID} closed")
     End Sub
 End Class
@@ -225,18 +218,13 @@ Public Class Items
 End Class
 
 Public Class Item
-    Public Property UniqueID As String
-    Public Property Top As Integer
-    Public Property Left As Integer
-    Public Property Width As Integer
-    Public Property Height As Integer
-    Public Property Visible As Boolean
-    Public Property FromPane As Integer
-    Public Property ToPane As Integer
-    Public Property Specific As Object
+    Public UniqueID As String
+    Public Top, Left, Width, Height, FromPane, ToPane As Integer
+    Public Visible As Boolean
+    Public Specific As Object
 End Class
 
 Public Class Button
-    Public Property Caption As String
+    Public Caption As String
 End Class
 End Namespace
