@@ -128,10 +128,9 @@ Public Class Attachments2
         If All.Count = 0 Then Return Fail(-1, "No attachment lines.")
         Dim folder = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(FilePath())), "Attachments")
         Dim names = All.Select(Function(l) If(l.FileExtension = "", l.FileName, l.FileName & "." & l.FileExtension)).ToList()
+        Dim sources = All.Select(Function(l, i) Path.Combine(l.SourcePath, names(i))).ToList()
         For i = 0 To All.Count - 1
-            If Not File.Exists(Path.Combine(All(i).SourcePath, names(i))) Then
-                Return Fail(-2, "Source file not found: " & Path.Combine(All(i).SourcePath, names(i)))
-            End If
+            If Not File.Exists(sources(i)) Then Return Fail(-2, "Source file not found: " & sources(i))
             If File.Exists(Path.Combine(folder, names(i))) AndAlso All(i).Override <> BoYesNoEnum.tYES Then
                 Return Fail(-3, "Attachment already exists: " & names(i))
             End If
@@ -139,7 +138,7 @@ Public Class Attachments2
         Directory.CreateDirectory(folder)
         Dim entry = CInt(Query("SELECT IFNULL(MAX(""AbsEntry""), 0) + 1 FROM ATC1").Rows(0)(0))
         For i = 0 To All.Count - 1
-            File.Copy(Path.Combine(All(i).SourcePath, names(i)), Path.Combine(folder, names(i)), True)
+            File.Copy(sources(i), Path.Combine(folder, names(i)), True)
             Query("INSERT INTO ATC1 VALUES (@p0, @p1, @p2, @p3, @p4, @p5)", entry, i + 1, All(i).SourcePath, folder, All(i).FileName, All(i).FileExtension)
         Next
         _company.NewObjectKey = entry.ToString()
