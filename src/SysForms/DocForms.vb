@@ -124,7 +124,9 @@ Public Class DocForms
             For Each lnFile As String In files
                 If File.Exists(lnFile) Then
 
-                    oAtt.Lines.Add()
+                    ' A new Attachments2 holds one empty line: the first file fills it, each later
+                    ' file starts a new one.
+                    If oAtt.Lines.FileName <> "" Then oAtt.Lines.Add()
 
                     oAtt.Lines.SourcePath = Path.GetDirectoryName(lnFile)
                     oAtt.Lines.FileName = Path.GetFileNameWithoutExtension(lnFile)

@@ -93,7 +93,7 @@ End Class
 
 Public Class Attachments2_Lines
     Private ReadOnly _owner As Attachments2
-    Public SourcePath, FileName, FileExtension As String
+    Public SourcePath As String = "", FileName As String = "", FileExtension As String = ""
     Public Override As BoYesNoEnum
 
     Friend Sub New(owner As Attachments2)
@@ -110,13 +110,15 @@ Public Class Attachments2
     Private ReadOnly _company As Company
     Friend ReadOnly All As New List(Of Attachments2_Lines)
 
+    ''' <summary>A new object holds one empty line, as the DI API's does.</summary>
     Friend Sub New(company As Company)
         _company = company
+        All.Add(New Attachments2_Lines(Me))
     End Sub
 
     Public ReadOnly Property Lines As Attachments2_Lines
         Get
-            Return If(All.Count = 0, New Attachments2_Lines(Me), All.Last())
+            Return All.Last()
         End Get
     End Property
 
@@ -125,7 +127,6 @@ Public Class Attachments2
     ''' writes the lines to ATC1 under a new AbsEntry. Nothing is copied unless every line passes.
     ''' </summary>
     Public Function Add() As Integer
-        If All.Count = 0 Then Return Fail(-1, "No attachment lines.")
         Dim folder = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(FilePath())), "Attachments")
         Dim names = All.Select(Function(l) If(l.FileExtension = "", l.FileName, l.FileName & "." & l.FileExtension)).ToList()
         Dim sources = All.Select(Function(l, i) Path.Combine(l.SourcePath, names(i))).ToList()
