@@ -13,7 +13,7 @@ Module SubMain
             Return _SBOApplication
         End Get
     End Property
-    Private _SBOConection As SAPbobsCOM.Company
+    Private _SBOConnection As SAPbobsCOM.Company
     ''' <summary>
     ''' Returns True only when a debugger is attached. Any failure while checking leaves False. Main
     ''' passes the result to the adapter's UnderDevelopment setting.
@@ -51,7 +51,7 @@ Module SubMain
 
             _SBOApplication = B1.Forms.Adapters.ApplicationAdapter.GetApplication
 
-            _SBOConection = B1.Forms.Adapters.ApplicationAdapter.GetCompany
+            _SBOConnection = B1.Forms.Adapters.ApplicationAdapter.GetCompany
 
             ' Every call to Application.Exit, whether from the catch below or from the lifecycle
             ' handler, ends in OnAddonExit.
@@ -62,10 +62,10 @@ Module SubMain
             ConfigTimer()
 
             Dim doc As SysForms.DocForms
-            doc = New SysForms.DocForms(_SBOApplication, _SBOConection)
+            doc = New SysForms.DocForms(_SBOApplication, _SBOConnection)
 
             Dim msgFm As SysForms.MsgForms
-            msgFm = New SysForms.MsgForms(_SBOApplication, _SBOConection)
+            msgFm = New SysForms.MsgForms(_SBOApplication, _SBOConnection)
 
             ' Blocks here, pumping messages until Application.Exit is called.
             System.Windows.Forms.Application.Run()
@@ -124,7 +124,7 @@ Module SubMain
 
     Public Property LastSoundFromSBOApplication As DateTime = Now
 
-    Private Sub EnforceEndAppDesconectedFromSap()
+    Private Sub EnforceEndAppDisconnectedFromSap()
         Try
             ' Ends the process once twelve or more hours separate LastSoundFromSBOApplication from
             ' now. Errors are swallowed, so a failed check never breaks the timer.
@@ -149,7 +149,7 @@ Module SubMain
 
     Private Sub _Timer_Tick(sender As Object, e As EventArgs) Handles _Timer.Tick
         RemoveWindowsMessage(_SBOApplication)
-        EnforceEndAppDesconectedFromSap()
+        EnforceEndAppDisconnectedFromSap()
     End Sub
 
     ''' <summary>

@@ -16,7 +16,7 @@ Public Class DocForms
     Private _SBOConnection As SAPbobsCOM.Company
     ''' <summary>
     ''' GetUrl resets these fields and sets them only after all its checks pass. SyncAttachment and
-    ''' DowloadFilesFromUrlInTmp read them afterwards, so GetUrl must run first for each document.
+    ''' DownloadFilesFromUrlInTmp read them afterwards, so GetUrl must run first for each document.
     ''' </summary>
     Private _docEntry As Integer
     Private _objType As String
@@ -36,7 +36,7 @@ Public Class DocForms
                 If pVal.ActionSuccess Then
                     If pVal.EventType = BoEventTypes.et_FORM_LOAD Then
                         Dim f As SAPbouiCOM.Form = _SBOApplication.Forms.Item(pVal.FormUID)
-                        CreateAttDownalodButton(f)
+                        CreateAttDownloadButton(f)
                     ElseIf pVal.EventType = BoEventTypes.et_CLICK Then
                         If pVal.ItemUID = "VDOATTBTN" Then
                             Dim f As SAPbouiCOM.Form = _SBOApplication.Forms.Item(pVal.FormUID)
@@ -62,7 +62,7 @@ Public Class DocForms
     ''' copies that item's pane range so the button shows on the same tabs. This runs on every form
     ''' load, so each form instance gets its own button.
     ''' </summary>
-    Private Sub CreateAttDownalodButton(ByRef f As SAPbouiCOM.Form)
+    Private Sub CreateAttDownloadButton(ByRef f As SAPbouiCOM.Form)
         Dim itmBase As SAPbouiCOM.Item
         Dim itm As SAPbouiCOM.Item
         Dim btn As SAPbouiCOM.Button
@@ -113,7 +113,7 @@ Public Class DocForms
             Dim url As String = GetUrl(fx)
             ' GetUrl has just set _docEntry and _objType, which the file names and the document
             ' update below depend on.
-            Dim files = DowloadFilesFromUrlInTmp(url)
+            Dim files = DownloadFilesFromUrlInTmp(url)
 
             Dim conn As SAPbobsCOM.Company = B1.Forms.Adapters.ApplicationAdapter.GetCompany
             Dim oAtt As SAPbobsCOM.Attachments2
@@ -178,7 +178,7 @@ Public Class DocForms
         Return [Enum].Parse(GetType(BoObjectTypes), objType)
     End Function
 
-    Private Function DowloadFilesFromUrlInTmp(url As String) As List(Of String)
+    Private Function DownloadFilesFromUrlInTmp(url As String) As List(Of String)
         ' All downloads share one fixed folder under the temp path, which is created on first use.
         Dim uniqueDirectory = Path.Combine(Path.GetTempPath(), "quarirex.ext")
         If Not Directory.Exists(uniqueDirectory) Then
