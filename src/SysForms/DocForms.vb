@@ -101,9 +101,9 @@ Public Class DocForms
         Try
             ' MessageBox returns the number of the pressed button; anything other than 1 (Sim)
             ' cancels.
-            Dim srv As Integer = _SBOApplication.MessageBox("Você realmente deseja sincronizar os anexos do Welvinex?", btn1Caption:="Sim", btn2Caption:="Não")
+            Dim answer As Integer = _SBOApplication.MessageBox("Você realmente deseja sincronizar os anexos do Welvinex?", btn1Caption:="Sim", btn2Caption:="Não")
 
-            If srv <> 1 Then
+            If answer <> 1 Then
                 Return
             End If
 
@@ -180,9 +180,9 @@ Public Class DocForms
 
     Private Function DownloadFilesFromUrlInTmp(url As String) As List(Of String)
         ' All downloads share one fixed folder under the temp path, which is created on first use.
-        Dim uniqueDirectory = Path.Combine(Path.GetTempPath(), "quarirex.ext")
-        If Not Directory.Exists(uniqueDirectory) Then
-            Directory.CreateDirectory(uniqueDirectory)
+        Dim tmpDirectory = Path.Combine(Path.GetTempPath(), "quarirex.ext")
+        If Not Directory.Exists(tmpDirectory) Then
+            Directory.CreateDirectory(tmpDirectory)
         End If
 
         Dim savedFiles = New List(Of String)
@@ -194,7 +194,7 @@ Public Class DocForms
             If response.Content.Headers.ContentType.MediaType = "application/zip" Then
                 ' A new GUID name keeps each downloaded zip from overwriting another one.
                 Dim zipFileName = $"{Guid.NewGuid().ToString("N")}.zip"
-                Dim zipFilePath = Path.Combine(uniqueDirectory, zipFileName)
+                Dim zipFilePath = Path.Combine(tmpDirectory, zipFileName)
 
                 ' Baixar o arquivo zip
                 Using fileStream As New FileStream(zipFilePath, FileMode.Create, FileAccess.Write, FileShare.None)
@@ -202,7 +202,7 @@ Public Class DocForms
                 End Using
 
                 ' Descompactar o arquivo zip
-                Dim baseFullPath = Path.GetFullPath(uniqueDirectory)
+                Dim baseFullPath = Path.GetFullPath(tmpDirectory)
                 ' The trailing separator makes the prefix check below match only paths inside the
                 ' folder, not a sibling folder whose name starts the same way.
                 If Not baseFullPath.EndsWith(Path.DirectorySeparatorChar.ToString()) Then
@@ -213,7 +213,7 @@ Public Class DocForms
                         ' Entry scan.pdf for document 15 of type 13 becomes 15-13-scan.pdf. Files
                         ' of different documents therefore stay apart, while a repeat sync of the
                         ' same document overwrites its files.
-                        Dim filePath = Path.GetFullPath(Path.Combine(uniqueDirectory, $"{_docEntry}-{_objType}-{entry.FullName}"))
+                        Dim filePath = Path.GetFullPath(Path.Combine(tmpDirectory, $"{_docEntry}-{_objType}-{entry.FullName}"))
                         ' An entry that resolves outside the folder stops the extraction. Files
                         ' already extracted stay on disk, and the zip is not deleted.
                         If Not filePath.StartsWith(baseFullPath, StringComparison.OrdinalIgnoreCase) Then
@@ -275,10 +275,10 @@ Public Class DocForms
         Dim encryptedText = New PasswordHelper(PasswordHelper.KeyType.DOWNLOAD_DOC_ATTACHEMENT).Encrypt(rawText)
         ' The encrypted text is UTF-8 encoded, then Base64 encoded, then URL-encoded so that
         ' characters such as + and / survive inside the path.
-        Dim ts = System.Web.HttpUtility.UrlEncode(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(encryptedText)))
+        Dim token = System.Web.HttpUtility.UrlEncode(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(encryptedText)))
 
 
-        Dim url = String.Format("{0}/api/DownloadDocAttachments/{1}", endPoint, ts)
+        Dim url = String.Format("{0}/api/DownloadDocAttachments/{1}", endPoint, token)
 
         ' The implicit conversion to Integer throws if DocEntry is not numeric.
         _docEntry = docEntry
