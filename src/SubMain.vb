@@ -22,7 +22,7 @@ Module SubMain
         Dim rv As Boolean = False
 
         Try
-            rv = IIf(Debugger.IsAttached, True, False)
+            rv = Debugger.IsAttached
         Catch
 
         End Try

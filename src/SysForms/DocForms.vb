@@ -248,26 +248,26 @@ Public Class DocForms
             Throw New Exception("API Welvinex não encontrada")
         End If
 
-        Dim docEntry = fx.DataSources.DBDataSources.Item(0).GetValue("DocEntry", 0).ToString().Trim
+        Dim docEntry = fx.DataSources.DBDataSources.Item(0).GetValue("DocEntry", 0).Trim
         If String.IsNullOrEmpty(docEntry) Then
             Throw New Exception("Documento não encontrado")
         End If
 
         Dim objType As String = fx.DataSources.DBDataSources.Item(0).TableName.Trim().ToUpper()
-        Dim wddStatus As String = fx.DataSources.DBDataSources.Item(0).GetValue("WddStatus", 0).ToString().Trim().ToUpper()
+        Dim wddStatus As String = fx.DataSources.DBDataSources.Item(0).GetValue("WddStatus", 0).Trim().ToUpper()
         ' The ODRF table, or a WddStatus of W, Y or N, forces type 112. Otherwise the row's own
         ' ObjType is used.
-        objType = If(objType = "ODRF" OrElse wddStatus = "W" OrElse wddStatus = "Y" OrElse wddStatus = "N", "112", fx.DataSources.DBDataSources.Item(0).GetValue("ObjType", 0).ToString().Trim())
+        objType = If(objType = "ODRF" OrElse wddStatus = "W" OrElse wddStatus = "Y" OrElse wddStatus = "N", "112", fx.DataSources.DBDataSources.Item(0).GetValue("ObjType", 0).Trim())
         If String.IsNullOrEmpty(objType) Then
             Throw New Exception("Documento não encontrado")
         End If
 
-        Dim bplId As String = fx.DataSources.DBDataSources.Item(0).GetValue("BPLId", 0).ToString().Trim()
-        ' An empty branch falls back to the integer 1, stored as the string "1".
-        If String.IsNullOrEmpty(bplId) Then bplId = 1
+        Dim bplId As String = fx.DataSources.DBDataSources.Item(0).GetValue("BPLId", 0).Trim()
+        ' An empty branch falls back to "1".
+        If String.IsNullOrEmpty(bplId) Then bplId = "1"
 
-        Dim cardCode = fx.DataSources.DBDataSources.Item(0).GetValue("CardCode", 0).ToString().Trim()
-        Dim ref2 = fx.DataSources.DBDataSources.Item(0).GetValue("Ref2", 0).ToString().Trim()
+        Dim cardCode = fx.DataSources.DBDataSources.Item(0).GetValue("CardCode", 0).Trim()
+        Dim ref2 = fx.DataSources.DBDataSources.Item(0).GetValue("Ref2", 0).Trim()
 
         ' For document 15, type 13, empty Ref2, branch 1 and card C001, this gives 15|13||1|C001|
         ' followed by the current UTC time to the second.
