@@ -75,6 +75,7 @@ Public Class Application
 
     ''' <summary>
     ''' Input is read on a background thread, so that it is neither lost nor keeps the process up.
+    ''' Mono's exit can wait forever for that thread's read, so the process ends on exit at once.
     ''' </summary>
     Friend Sub New()
         Console.SetOut(New StreamWriter(Console.OpenStandardOutput(), New UTF8Encoding(False)) With {.AutoFlush = True})
@@ -88,6 +89,11 @@ Public Class Application
                 _input.CompleteAdding()
             End Sub) With {.IsBackground = True}
         reader.Start()
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() _exit(Environment.ExitCode)
+    End Sub
+
+    <Runtime.InteropServices.DllImport("libc")>
+    Private Shared Sub _exit(status As Integer)
     End Sub
 
     ''' <summary>End of input, or quit, shuts down as closing the client does.</summary>
