@@ -91,5 +91,6 @@ Public Class Client
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _stop.ForEach(Sub(a) a())
+        Directory.Delete(Folder, True)
     End Sub
 End Class
